@@ -1,0 +1,26 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace RenveRioExamples
+Partial Public Class SimpleFileUpload
+
+    '''<summary>
+    '''Form1 control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents Form1 As Global.System.Web.UI.HtmlControls.HtmlForm
+
+    '''<summary>
+    '''lblResponse control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lblResponse As Global.System.Web.UI.WebControls.Label
+End Class
+End Namespace
