@@ -19,7 +19,7 @@ Partial Class AjaxFileUploadWithAjaxProgressBar : Inherits System.Web.UI.Page
     Public Function GetCallbackResult() As String Implements System.Web.UI.ICallbackEventHandler.GetCallbackResult
         Dim upload As Upload = UploadsManager.GetUpload(callBackParam)
         If upload IsNot Nothing Then
-            If (upload.Status.State <> UploadState.Canceled) Then
+            If (upload.Status.State <> UploadState.Cancelled) Then
                 Return upload.GetStatusInJSON
             Else
                 Dim response As String
@@ -71,7 +71,7 @@ Partial Class AjaxFileUploadWithAjaxProgressBar : Inherits System.Web.UI.Page
 
         Dim path As String = (Server.MapPath("") & "\UploadedFiles\")
 
-        If ((upload IsNot Nothing) AndAlso (upload.Status.State = UploadState.Success)) Then
+        If ((upload IsNot Nothing) AndAlso (upload.Status.State = UploadState.Complete)) Then
             For i As Integer = 0 To upload.UploadedFiles.Count - 1
                 Dim file As UploadedFile = upload.UploadedFiles(i)
                 file.SaveAs(path & file.QualifiedFileName, True)

@@ -33,7 +33,7 @@ Partial Class DinamicalyAddInputItem : Inherits System.Web.UI.Page
 
             Dim path As String = (Server.MapPath("") & "\UploadedFiles\")
 
-            If upload IsNot Nothing AndAlso (upload.Status.State = UploadState.Success) Then
+            If upload IsNot Nothing AndAlso (upload.Status.State = UploadState.Complete) Then
                 For i As Integer = 0 To upload.UploadedFiles.Count - 1
                     Dim file As UploadedFile = upload.UploadedFiles(i)
                     file.SaveAs(path & file.QualifiedFileName, True)

@@ -30,7 +30,7 @@ Public Class SimpleFileUpload
         Dim uploadFolder As String = Server.MapPath("") + "\UploadedFiles\"
 
         ' Check for Upload object state
-        If Not (u Is Nothing) AndAlso u.Status.State = MeltaNix.RenveRio.UploadState.Success Then
+        If Not (u Is Nothing) AndAlso u.Status.State = MeltaNix.RenveRio.UploadState.Complete Then
             ' Working with files if any file were uploaded
             Dim i As Integer
             For i = 0 To u.UploadedFiles.Count - 1

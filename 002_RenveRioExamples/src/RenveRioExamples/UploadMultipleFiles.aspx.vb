@@ -13,7 +13,7 @@ Public Class UploadMultipleFiles
             Dim uploadFolder As String = Server.MapPath("") + "\UploadedFiles\"
 
             ' Check for Upload object state
-            If Not (u Is Nothing) AndAlso u.Status.State = MeltaNix.RenveRio.UploadState.Success Then
+            If Not (u Is Nothing) AndAlso u.Status.State = MeltaNix.RenveRio.UploadState.Complete Then
                 ' Working with files if any file were uploaded
                 If u.UploadedFiles.Count > 0 Then
                     Dim i As Integer

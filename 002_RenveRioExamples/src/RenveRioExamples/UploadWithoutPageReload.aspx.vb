@@ -34,7 +34,7 @@ Public Class UploadWithoutPageReload
             Dim CurrentUpload As Upload = UploadsManager.GetUpload(UploadId)
             Dim SaveToDir As String = Server.MapPath("") + "\UploadedFiles\"
 
-            If Not CurrentUpload Is Nothing AndAlso CurrentUpload.Status.State = UploadState.Completed Then
+            If Not CurrentUpload Is Nothing AndAlso CurrentUpload.Status.State = UploadState.Complete Then
                 For i As Integer = 0 To CurrentUpload.UploadedFiles.Count - 1
                     Dim File As UploadedFile = CurrentUpload.UploadedFiles(i)
                     Dim BaseDir As String = Path.GetFullPath(SaveToDir)
