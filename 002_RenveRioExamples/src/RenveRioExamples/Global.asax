@@ -1,0 +1,1 @@
+<%@ Application Inherits="RenveRioExamples.Global_asax" %>
