@@ -122,12 +122,12 @@ namespace MeltaNix.RenveRio {
     private bool IsBoundaryInPortions(int Find)
       {
  
-      //if length of first part up to the end of the portion1 - is different that boundary then return false
-      if(!Utils.ArraysEqual(boundary,0,portion1,Find,portion1.Length-Find))
+      //if length of first part up to the end of the consumed buffer - is different that boundary then return false
+      if(!Utils.ArraysEqual(boundary,0,buffer,Find,buffer.Length-Find))
         return false;
 
       //first part is equal to boundary - but maybe the second part is different!
-      if(!Utils.ArraysEqual(boundary,portion1.Length-Find,portion2,0,BoundaryLength - (portion1.Length-Find)))
+      if(!Utils.ArraysEqual(boundary,buffer.Length-Find,portion2,0,BoundaryLength - (buffer.Length-Find)))
         return false;
 
       //yes both parts are equal to boundary - return true now      
@@ -163,9 +163,9 @@ namespace MeltaNix.RenveRio {
     private void AddBoundaryPortion()
       {
 
-      //if we add buffer before which has same length then we need to replace variables
+      //if the buffer is portion2 then we need to replace variables
       //because this variables have only different names, but it indicate to one buffer
-      if((buffer.Length == portion2.Length) && (Utils.ArraysEqual(buffer,0,portion2,0,buffer.Length)))
+      if(buffer == portion2)
         {
         byte[] temp = portion1;
         portion1 = portion2;
@@ -195,6 +195,8 @@ namespace MeltaNix.RenveRio {
         {
         RejectedFile _RejectedFile = new RejectedFile(0,clientFilepath,contentType);
         Upload.RejectedFiles.AddFile(name,_RejectedFile);
+        clientFilename = null;
+        FileUploaded = true;
         return;
         }
       
@@ -224,15 +226,11 @@ namespace MeltaNix.RenveRio {
     private void CreateFormElementValue(int EndPosition)
       {
 
+      AddFormElementPart(EndPosition);
       //use a successfull end!
-      if(EndPosition == ParsedPos)
+      if(ElementValue == "")
         return;
 
-      //create element value
-      byte[] TempValue = new byte[EndPosition-ParsedPos];
-      Buffer.BlockCopy(buffer,ParsedPos,TempValue,0,EndPosition-ParsedPos);
-      ElementValue+= ContentEncoding.GetString(TempValue);
-      streamForIIS.Write(buffer,ParsedPos,EndPosition-ParsedPos);
       streamForIIS.Write(IISEncoding.GetBytes("\r\n"),0,2);
 
       Upload._Form.Add(name,ElementValue);
@@ -241,6 +239,19 @@ namespace MeltaNix.RenveRio {
 
       }
 
+
+    /// <summary>
+    /// Add the part of the form element value up to EndPosition (the value may go on in the next portion)
+    /// </summary>
+    private void AddFormElementPart(int EndPosition)
+      {
+      if(EndPosition <= ParsedPos)
+        return;
+      byte[] TempValue = new byte[EndPosition-ParsedPos];
+      Buffer.BlockCopy(buffer,ParsedPos,TempValue,0,EndPosition-ParsedPos);
+      ElementValue+= ContentEncoding.GetString(TempValue);
+      streamForIIS.Write(buffer,ParsedPos,EndPosition-ParsedPos);
+      }
 
     /// <summary>
     /// Process program when boudnary located on two portions
@@ -262,8 +273,8 @@ namespace MeltaNix.RenveRio {
         if(clientFilename != null)
           {
           //this for status 
-          Upload.Status._CurrentFileUploadedBytes+=find-2;
-		      CreateNewUploadedFile(find-2);
+          Upload.Status._CurrentFileUploadedBytes+=find-2-ParsedPos;
+		      CreateNewUploadedFile(find-2-ParsedPos);
           }
         else
           {
@@ -271,6 +282,7 @@ namespace MeltaNix.RenveRio {
           }
         
 		    ParsePosRequest = BoundaryLength - (buffer.Length - find);
+        LastBoundary = ParsePosRequest + 1 < portion2.Length && portion2[ParsePosRequest]==45 && portion2[ParsePosRequest + 1]==45;
 
         //we have just processed portion2 - so overwrite buffer pointer to portion2
         buffer = portion2;
@@ -288,7 +300,7 @@ namespace MeltaNix.RenveRio {
 			    Upload._Writer.Add(buffer,ParsedPos,buffer.Length-ParsedPos);
           }
         else
-		      CreateFormElementValue(buffer.Length);
+		      AddFormElementPart(buffer.Length);
 
         //we have just processed portion2 - so overwrite buffer pointer to portion2
         buffer = portion2;
@@ -309,6 +321,7 @@ namespace MeltaNix.RenveRio {
 
       //set current position of search in current portion (buffer)
       BeginSearchBoundary = ParsePosRequest;
+      prevStep = ParsePosRequest - 1;
 
 
 
@@ -351,11 +364,18 @@ namespace MeltaNix.RenveRio {
         //to determine whether the boundary connected loaded bytes
         if(find + BoundaryLength >= buffer.Length)
           {
+          //the rest of the buffer isn`t the begin of boundary - search further
+          if(!Utils.ArraysEqual(boundary,0,buffer,find,buffer.Length-find))
+            {
+            prevStep = BeginSearchBoundary;
+            BeginSearchBoundary += CountHyphen;
+            continue;
+            }
           //process start boundary
           if(ProcessBoundaryInPortions())
             return true;
-          else
-            continue;
+          ParsedPos = ParsePosRequest = 0;
+          return FindBoundary();
           }
 
         //here we have enough bytes in the "buffer" variable to 
@@ -366,7 +386,7 @@ namespace MeltaNix.RenveRio {
           {
           //we have found the begin of boundary
           //set where the last of the first boundary
-          if(buffer[find + BoundaryLength]==45 && 
+          if(buffer[find + BoundaryLength]==45 && find + BoundaryLength + 1 < buffer.Length &&
 						 buffer[find + BoundaryLength + 1]==45 )
             {
             LastBoundary = true;
@@ -427,6 +447,7 @@ namespace MeltaNix.RenveRio {
         //if we are here - it is mean that the last byte in the current buffer is "13" or "10"
         //that is mean that the portion2 -begin with "13 ot 10" - and the portion can be boundary
         //we need to add some memory portion
+        byte[] consumed = buffer;
         AddBoundaryPortion();
         //now buffer will indicate to the second portion
         buffer = portion2;
@@ -445,12 +466,12 @@ namespace MeltaNix.RenveRio {
           ParsePosRequest = BoundaryLength;
           
           //step back buffer pointer
-          buffer = portion1;
+          buffer = consumed;
           //write block to file
           if(clientFilename != null)
           {
-              Upload.Status._CurrentFileUploadedBytes+=buffer[buffer.Length - 1]==10? buffer.Length-2 : buffer.Length-1;
-              CreateNewUploadedFile(buffer[buffer.Length - 1]==10? buffer.Length-2 : buffer.Length-1);
+              Upload.Status._CurrentFileUploadedBytes+=(buffer[buffer.Length - 1]==10? buffer.Length-2 : buffer.Length-1)-ParsedPos;
+              CreateNewUploadedFile((buffer[buffer.Length - 1]==10? buffer.Length-2 : buffer.Length-1)-ParsedPos);
           }
           else
 	            CreateFormElementValue(buffer[buffer.Length - 1]==10? buffer.Length-2 : buffer.Length-1);
@@ -462,14 +483,14 @@ namespace MeltaNix.RenveRio {
           return true;
           }
 
-        buffer = portion1;
+        buffer = consumed;
         if(clientFilename != null)
           {
           Upload.Status._CurrentFileUploadedBytes+=buffer.Length-ParsedPos;
 		      Upload._Writer.Add(buffer,ParsedPos,buffer.Length-ParsedPos);
           }
         else
-		      CreateFormElementValue(buffer.Length);
+		      AddFormElementPart(buffer.Length);
 
         //step forward buffer pointer
         buffer = portion2;
@@ -503,8 +524,10 @@ namespace MeltaNix.RenveRio {
         {
 
         result = Utils.ResizeArray(result,TotalLength + buffer.Length - BeginPos);
-        Array.Copy(buffer,BeginPos,result,k,buffer.Length - BeginPos);
+        if(buffer.Length - BeginPos != 0)
+          Array.Copy(buffer,BeginPos,result,k,buffer.Length - BeginPos);
         TotalLength +=buffer.Length - BeginPos;
+        k = TotalLength;
 
         BeginPos = 0;
 
@@ -514,13 +537,20 @@ namespace MeltaNix.RenveRio {
           return null;
           }
 
-        i = System.Array.IndexOf(buffer,(byte)'\n',ParsePosRequest);
+        i = System.Array.IndexOf(buffer,(byte)'\n',BeginPos);
 
         }
 
       ParsePosRequest = i+1;
       if(i>0 && buffer[i-1] == 13)
         i--;
+      //CR at the end of the previous portion
+      else if(i == 0 && TotalLength > 0 && result[TotalLength-1] == 13)
+        {
+        TotalLength--;
+        if(TotalLength == 0)
+          result = null;
+        }
 
       result = Utils.ResizeArray(result,TotalLength + i - BeginPos);
 
@@ -608,8 +638,12 @@ namespace MeltaNix.RenveRio {
             //set parsed position to begin of the boundary
             //_CurrentFileUploadedBytes is count with -2 -- this is mean that
             //we will create the last portion of the particular file
-            Upload.Status._CurrentFileUploadedBytes+=ParsePosRequest - ParsedPos - BoundaryLength-2;
-            CreateNewUploadedFile(ParsePosRequest - ParsedPos - BoundaryLength-2);
+            int count = ParsePosRequest - ParsedPos - BoundaryLength-2;
+            Upload.Status._CurrentFileUploadedBytes+=count;
+            //CR (LF) of the boundary line already written at the end of the previous portion
+            if(count < 0)
+              Upload._Writer.DeleteLast(-count);
+            CreateNewUploadedFile(Math.Max(count,0));
             FileUploaded = false;
             }
           else
@@ -625,8 +659,17 @@ namespace MeltaNix.RenveRio {
                 {
                 ElementCreated = false;
                 }
-              else if(ParsePosRequest - boundary.Length - 2 > 0 && ProcessingFile == false)
-                CreateFormElementValue(ParsePosRequest - boundary.Length - 2);
+              else if(ProcessingFile == false)
+                {
+                int end = ParsePosRequest - boundary.Length - 2;
+                //CR (LF) of the boundary line already added at the end of the previous portion
+                if(end < 0 && ElementValue != "")
+                  {
+                  ElementValue = ElementValue.Substring(0, ElementValue.Length + end);
+                  streamForIIS.SetLength(streamForIIS.Length + end);
+                  }
+                CreateFormElementValue(Math.Max(end,0));
+                }
 
               ElementCreated = false;
               }
@@ -641,6 +684,8 @@ namespace MeltaNix.RenveRio {
             streamForIIS.Write(boundary,0,boundary.Length);
             streamForIIS.Write(IISEncoding.GetBytes("--"),0,2);
 
+            //nothing but the end of the last line may follow
+            Upload._UploadComplete = true;
             return;
             
             }
@@ -670,12 +715,6 @@ namespace MeltaNix.RenveRio {
             int KolonPosition = strTemp.IndexOf(':');
             if(KolonPosition < 0)
               {
-              if(strTemp == "\r\n")
-                {
-                streamForIIS.Write(IISEncoding.GetBytes("\r\n"),0,2);
-                break;
-                }
-              
               break;
               }
 
@@ -755,7 +794,8 @@ namespace MeltaNix.RenveRio {
         Upload.Status._CurrentFileUploadedBytes+=buffer.Length-ParsedPos;
         Upload._Writer.Add(buffer,ParsedPos,buffer.Length-ParsedPos);
         }
-              
+      else if(ProcessingFile == false)
+        AddFormElementPart(buffer.Length);
 
       }     
       

@@ -106,7 +106,7 @@ namespace MeltaNix.RenveRio {
       if((this.contentLength-this.contentPosition) < this.Upload.Environment.ChunkSize)
         PortionSize = (int)(this.contentLength-this.contentPosition);
       
-      if(PortionSize > buffer.Length)
+      if(PortionSize != buffer.Length)
         buffer = new Byte[PortionSize];
 
       while(ByteCount < PortionSize)

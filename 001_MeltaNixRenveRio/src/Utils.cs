@@ -20,6 +20,10 @@ namespace MeltaNix.RenveRio {
 				return false;
 			}
 
+			if (count == 0) {
+				return true;
+			}
+
 			if (arr1[pos1 + count - 1] != arr2[pos2 + count - 1]) {
 				return false;
 			}
@@ -168,7 +172,7 @@ namespace MeltaNix.RenveRio {
 				// example, "C:\x\f.txt" gives "f.txt".
 				while(--num >= 0) {
 					char ch=path[num];
-					if(ch==Path.DirectorySeparatorChar || ch==Path.AltDirectorySeparatorChar ||ch==Path.VolumeSeparatorChar)
+					if(ch=='\\' || ch==Path.DirectorySeparatorChar || ch==Path.AltDirectorySeparatorChar ||ch==Path.VolumeSeparatorChar)
 						return path.Substring(num+1, length-num-1);
 				}
 			}
