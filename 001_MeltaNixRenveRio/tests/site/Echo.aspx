@@ -1,0 +1,1 @@
+<%@ Page Language="C#" %><% MeltaNix.RenveRio.Upload u = MeltaNix.RenveRio.UploadsManager.GetUpload(); %>comment=<%= Request.Form["comment"] %>;postback=<%= IsPostBack %>;upload=<%= u == null ? "none" : u.UploadID %>
