@@ -24,12 +24,12 @@ namespace Microsoft.VisualStudio.WebHost
         public override object InitializeLifetimeService() { return null; }
 
         /// <summary>Runs one request; pathAndQuery is relative to the application, as "Page.aspx?a=b".</summary>
-        public Response Process(string method, string pathAndQuery, string contentType, byte[] body)
+        public Response Process(string method, string pathAndQuery, string contentType, byte[] body, int contentLength = -1)
         {
             string page = pathAndQuery, query = "";
             int q = pathAndQuery.IndexOf('?');
             if (q >= 0) { page = pathAndQuery.Substring(0, q); query = pathAndQuery.Substring(q + 1); }
-            Request wr = new Request(page, query, method, contentType, body ?? new byte[0]);
+            Request wr = new Request(page, query, method, contentType, body ?? new byte[0], contentLength);
             HttpRuntime.ProcessRequest(wr);
             wr.Done.WaitOne(TimeSpan.FromSeconds(60));
             return wr.Result;
@@ -69,13 +69,14 @@ namespace Microsoft.VisualStudio.WebHost
         internal readonly ManualResetEvent Done = new ManualResetEvent(false);
         internal readonly Response Result = new Response();
 
-        public Request(string page, string query, string verb, string contentType, byte[] body)
+        /// <summary>contentLength is the length that the request declares; -1 for the length of body.</summary>
+        public Request(string page, string query, string verb, string contentType, byte[] body, int contentLength)
             : base(page, query, TextWriter.Null)
         {
             this.verb = verb;
             this.contentType = contentType;
             this.body = body;
-            _contentLength = body.Length;
+            _contentLength = contentLength < 0 ? body.Length : contentLength;
         }
 
         public override string GetHttpVerbName() { return verb; }

@@ -322,7 +322,7 @@ public sealed class RenveRioModule : IHttpModule
                 upl = (Upload)uploads[ids[i]];
                 if(upl.Environment.UploadTTL > 0)
                 {
-                    if(DateTime.Now.Subtract(upl.Status.EndTime).Minutes > upl.Environment.UploadTTL && upl._ModuleId == ModuleId)
+                    if(DateTime.Now.Subtract(upl.Status.EndTime).TotalMinutes > upl.Environment.UploadTTL && upl._ModuleId == ModuleId)
                         uploads.Remove(ids[i]);
                 }
             }

@@ -927,9 +927,9 @@ namespace MeltaNix.RenveRio {
       if(Upload.Status.BytesPerSecondAvg > Upload.Environment.BandwidthLimitation)
         {
         double time = DateTime.Now.Subtract(Upload.Status.StartTime).TotalSeconds;
-        double minTime = (double)Upload.Environment.BandwidthLimitation * time / Upload.Status.BytesPerSecondAvg;
-        if(time - minTime > 0)
-          System.Threading.Thread.Sleep((int)(time - minTime)*1000);
+        double minTime = (double)Upload.Status.BytesPerSecondAvg * time / Upload.Environment.BandwidthLimitation;
+        if(minTime - time > 0)
+          System.Threading.Thread.Sleep((int)((minTime - time)*1000));
         }
       }
 

@@ -104,7 +104,8 @@ namespace MeltaNix.RenveRio
                 _Parser.Parse();
                 _Status._EndTime = DateTime.Now;
                 DisposeWorkerClasses();
-                _Status._State = UploadState.Complete;
+                if (_Status._State != UploadState.Cancelled)
+                    _Status._State = UploadState.Complete;
             }
             catch(Exception e)
             {
@@ -130,9 +131,10 @@ namespace MeltaNix.RenveRio
         // *************************** CANCEL UPLOAD *****************************
         public void CancelUpload(bool DeleteFiles)
         {
-            _WorkerRequest.CloseConnection();
-            _Parser.StopParsing();
-            _Writer.StopWriting(true);
+            // the worker classes are gone once the upload has ended
+            if (_WorkerRequest != null) _WorkerRequest.CloseConnection();
+            if (_Parser != null) _Parser.StopParsing();
+            if (_Writer != null) _Writer.StopWriting(true);
             
             Status._State = UploadState.Cancelled;
 

@@ -53,7 +53,10 @@ namespace MeltaNix.RenveRio.Tests
 
         public Response Get(string path) { return host.Process("GET", path, null, null); }
 
-        public Response Post(string path, Multipart body) { return host.Process("POST", path, body.ContentType, body.ToArray()); }
+        public Response Post(string path, Multipart body, int contentLength = -1)
+        {
+            return host.Process("POST", path, body.ContentType, body.ToArray(), contentLength);
+        }
 
         public Response PostForm(string path, string urlEncoded)
         {
