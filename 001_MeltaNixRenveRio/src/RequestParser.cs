@@ -195,6 +195,7 @@ namespace MeltaNix.RenveRio {
         {
         RejectedFile _RejectedFile = new RejectedFile(0,clientFilepath,contentType);
         Upload.RejectedFiles.AddFile(name,_RejectedFile);
+        streamForIIS.Write(IISEncoding.GetBytes("\r\n"),0,2);
         clientFilename = null;
         FileUploaded = true;
         return;
@@ -227,9 +228,16 @@ namespace MeltaNix.RenveRio {
       {
 
       AddFormElementPart(EndPosition);
-      //use a successfull end!
+      //use a successfull end! an empty value is not added, but its part keeps its end in the request
       if(ElementValue == "")
+        {
+        if(name != null)
+          {
+          streamForIIS.Write(IISEncoding.GetBytes("\r\n"),0,2);
+          ElementCreated = true;
+          }
         return;
+        }
 
       streamForIIS.Write(IISEncoding.GetBytes("\r\n"),0,2);
 
@@ -659,7 +667,7 @@ namespace MeltaNix.RenveRio {
                 {
                 ElementCreated = false;
                 }
-              else if(ProcessingFile == false)
+              else
                 {
                 int end = ParsePosRequest - boundary.Length - 2;
                 //CR (LF) of the boundary line already added at the end of the previous portion

@@ -14,8 +14,8 @@ namespace MeltaNix.RenveRio.Tests
 
         static Multipart TwoFiles()
         {
-            return new Multipart().Field("comment", "c").File("f1", "a.txt", "text/plain", Multipart.Data(300, 1))
-                .File("f2", "b.png", "image/png", Multipart.Data(200, 2));
+            return new Multipart().File("f1", "a.txt", "text/plain", Multipart.Data(300, 1))
+                .File("f2", "b.png", "image/png", Multipart.Data(200, 2)).Field("comment", "c");
         }
 
         /// <summary>Gives the upload of that id its own environment before its post, as ChangeUploadEnvironment does.</summary>
@@ -41,7 +41,7 @@ namespace MeltaNix.RenveRio.Tests
         public void AMultipartBodyIsSplitIntoFilesAndFieldsAcrossChunks()
         {
             byte[] a = Multipart.Data(1000, 1), b = Multipart.Data(333, 2);
-            Multipart m = new Multipart().Field("comment", "hello world").File("f1", @"C:\dir\a.txt", "text/plain", a)
+            Multipart m = new Multipart().Field("blank", "").Field("comment", "hello world").File("f1", @"C:\dir\a.txt", "text/plain", a)
                 .File("empty", "", "application/octet-stream", new byte[0]).File("f2", "b.bin", "application/x-b", b).Field("last", "x");
             var r = small.Value.Post("Echo.aspx?UploadId=split", m);
             Assert.Equal(200, r.Status);
@@ -99,7 +99,7 @@ namespace MeltaNix.RenveRio.Tests
         public void RefusedExtensionsAreRejectedAndSaveDirectlyToKeepsTheNames()
         {
             string direct = Path.Combine(small.Value.Root, "direct") + "/";
-            Post("ext", TwoFiles(), "AllowedFileExtentions", "png,jp*", "SaveDirectlyTo", direct);
+            Assert.StartsWith("comment=c;", Post("ext", TwoFiles(), "AllowedFileExtentions", "png,jp*", "SaveDirectlyTo", direct).Text);
             InSite(nameof(CheckExtensions), direct);
         }
 
