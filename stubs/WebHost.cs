@@ -66,6 +66,7 @@ namespace Microsoft.VisualStudio.WebHost
         private int bodyPos;
         private readonly string verb, contentType;
         private readonly MemoryStream output = new MemoryStream();
+        private bool closed;
         internal readonly ManualResetEvent Done = new ManualResetEvent(false);
         internal readonly Response Result = new Response();
 
@@ -112,7 +113,10 @@ namespace Microsoft.VisualStudio.WebHost
         public override void SendStatus(int statusCode, string statusDescription) { Result.Status = statusCode; }
         public override void SendKnownResponseHeader(int index, string value) { Result.Headers[GetKnownResponseHeaderName(index)] = value; }
         public override void SendUnknownResponseHeader(string name, string value) { Result.Headers[name] = value; }
-        public override void SendResponseFromMemory(byte[] data, int length) { output.Write(data, 0, length); }
+        public override void SendResponseFromMemory(byte[] data, int length) { if (!closed) output.Write(data, 0, length); }
+
+        /// <summary>What is sent after the connection was closed does not reach the client.</summary>
+        public override void CloseConnection() { closed = true; }
         public override void SendResponseFromFile(string filename, long offset, long length)
         {
             using (FileStream f = File.OpenRead(filename))

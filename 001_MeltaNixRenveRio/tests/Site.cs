@@ -69,12 +69,12 @@ namespace MeltaNix.RenveRio.Tests
             return host.Call(type.AssemblyQualifiedName, method, args);
         }
 
-        /// <summary>The hidden fields of a page (view state and the like), for its postback.</summary>
-        public static Multipart Postback(Response page)
+        /// <summary>The hidden fields of a page (view state and the like), for its postback, raised by eventTarget if given.</summary>
+        public static Multipart Postback(Response page, string eventTarget = null)
         {
             Multipart m = new Multipart();
             foreach (Match h in Regex.Matches(page.Text, "<input type=\"hidden\" name=\"([^\"]+)\"[^>]* value=\"([^\"]*)\""))
-                m.Field(h.Groups[1].Value, System.Web.HttpUtility.HtmlDecode(h.Groups[2].Value));
+                m.Field(h.Groups[1].Value, h.Groups[1].Value == "__EVENTTARGET" && eventTarget != null ? eventTarget : System.Web.HttpUtility.HtmlDecode(h.Groups[2].Value));
             return m;
         }
     }

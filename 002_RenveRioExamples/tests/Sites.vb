@@ -5,9 +5,16 @@ Public Module Sites
 
     Private ReadOnly liveSite As New Lazy(Of Site)(Function() New Site(WebRoot, File.ReadAllText(Path.Combine(WebRoot, "Web.config"))))
 
-    Private ReadOnly behindSite As New Lazy(Of Site)(Function() New Site(WebRoot, File.ReadAllText(Path.Combine(WebRoot, "Web.config")) _
-        .Replace("MeltaNix.RenveRio.RenveRioModule, MeltaNix.RenveRio", "MeltaNix.RenveRio.Tests.BehindTheCheckModule, MeltaNix.RenveRio.Tests") _
-        .Replace("/tmp/RenveRioUploads", "@TEMP@")))
+    ' The SQL Server stand-in that the behind site's connection string points at.
+    Public ReadOnly Sql As New Stubs.SqlServer(0, "renverio", "renverio", Path.Combine(WebRoot, "App_Data", "UploadedFiles.sql"))
+
+    Private ReadOnly behindSite As New Lazy(Of Site)(
+        Function()
+            Sql.Start()
+            Return New Site(WebRoot, File.ReadAllText(Path.Combine(WebRoot, "Web.config")) _
+                .Replace("MeltaNix.RenveRio.RenveRioModule, MeltaNix.RenveRio", "MeltaNix.RenveRio.Tests.BehindTheCheckModule, MeltaNix.RenveRio.Tests") _
+                .Replace("/tmp/RenveRioUploads", "@TEMP@").Replace("127.0.0.1,14330", "127.0.0.1," & Sql.Port))
+        End Function)
 
     Public ReadOnly Property Live As Site
         Get

@@ -104,7 +104,7 @@ Public Class SaveLargFileToSQLBLOB
         Try
 
             ' Connect to the database
-            SQLConnection = New System.Data.SqlClient.SqlConnection("Data Source=dbserver.example\SQLEXPRESS;Integrated Security=SSPI;Initial Catalog=RenveRioExamples;")
+            SQLConnection = New System.Data.SqlClient.SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("RenveRioExamples").ConnectionString)
 
             ' Create fist query to assign image size to variable
             Dim SQLSELECTCommand As New System.Data.SqlClient.SqlCommand _
@@ -209,7 +209,7 @@ Public Class SaveLargFileToSQLBLOB
         Try
 
             ' Connect to the database
-            SQLConnection = New System.Data.SqlClient.SqlConnection("Data Source=dbserver.example\SQLEXPRESS;Integrated Security=SSPI;Initial Catalog=RenveRioExamples;")
+            SQLConnection = New System.Data.SqlClient.SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("RenveRioExamples").ConnectionString)
 
             ' We will insert the record if it doesn't exist.
             ' First, SELECT COUNT(*) FROM the record. If the result is 1,
