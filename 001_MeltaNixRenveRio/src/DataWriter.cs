@@ -24,15 +24,19 @@ namespace MeltaNix.RenveRio
 			return _File;
 		}
 		/// <summary>
-		/// When the file is refused, the current file reference is dropped without closing its
-		/// stream, and later Add calls write nothing.
+		/// When the file is refused, the stream of the file before is closed, and later Add calls
+		/// write nothing.
 		/// </summary>
 		internal void NewTemporaryFile(bool IsAllowedFile)
 		{
 			isAllowedFile = IsAllowedFile;
 
 			if(! IsAllowedFile)
+			{
+				if(_File != null)
+					_File.CloseStream();
 				_File = null;
+			}
 			else
 			{
 				if(_File != null)
@@ -47,11 +51,11 @@ namespace MeltaNix.RenveRio
 					// "uploads\" becomes that folder plus "uploads\".
 					if(!System.IO.Path.IsPathRooted(sPath))
 						sPath = Upload._App.Request.PhysicalApplicationPath + sPath;
-					else if (sPath.StartsWith(@"\"))
+					else if (sPath.StartsWith(@"\") && !sPath.StartsWith(@"\\"))
 					{
-						// A path starting with a single backslash is rooted by .NET but is still
-						// taken as relative to the application folder once the backslash is
-						// removed.
+						// A path starting with a single backslash (not a \\server\share path) is
+						// rooted by .NET but is still taken as relative to the application folder
+						// once the backslash is removed.
 						sPath = sPath.Remove(0,1);
 						sPath = Upload._App.Request.PhysicalApplicationPath + sPath;
 					}

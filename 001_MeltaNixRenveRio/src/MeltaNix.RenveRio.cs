@@ -86,8 +86,7 @@ public sealed class RenveRioModule : IHttpModule
                 upl.SetModuleId(ModuleId);
 
                 long totalBytes = ((long)GetContentLength(wr));
-                totalBytes /= 1024;
-                if(totalBytes > upl.Environment.MaxRequestLength) 
+                if(totalBytes / 1024 > upl.Environment.MaxRequestLength) 
                 {
                     upl.Status._State = UploadState.Rejected;
                     upl.Status._TotalBytes = totalBytes;
@@ -292,7 +291,9 @@ public sealed class RenveRioModule : IHttpModule
 
             for(int i=0; i<ids.Length; i++)
             {
-                uploads.Remove(ids[i]);
+                //only the uploads of this module; other modules may still be uploading
+                if(((Upload)uploads[ids[i]])._ModuleId == ModuleId)
+                    uploads.Remove(ids[i]);
             }
         }
     }

@@ -967,6 +967,9 @@ namespace MeltaNix.RenveRio {
     internal bool IsAllowedExtention(string Extention)
       {
 
+      //"" allows all extentions
+      if(Upload.Environment.AllowedFileExtentions == "")
+        return true;
       char[] separator = {','};
       string[] _Extentions = Upload.Environment.AllowedFileExtentions.Split(separator);
 
@@ -975,7 +978,8 @@ namespace MeltaNix.RenveRio {
         _Extentions[i] = _Extentions[i].Replace("+","(.+?)");
         _Extentions[i] = _Extentions[i].Replace("?","(.??)");
         _Extentions[i] = _Extentions[i].Replace("*","(.*?)");
-        if(System.Text.RegularExpressions.Regex.IsMatch(Extention, _Extentions[i], System.Text.RegularExpressions.RegexOptions.IgnoreCase))
+        //the whole extention must match
+        if(System.Text.RegularExpressions.Regex.IsMatch(Extention, "^(" + _Extentions[i] + ")$", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
           return true;
         }
 

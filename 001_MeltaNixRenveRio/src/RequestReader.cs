@@ -65,9 +65,12 @@ namespace MeltaNix.RenveRio {
     internal int ReadEntityBody(ref byte[] buffer)
       {
     
-      //return 0 if client isn`t connected
+      //return 0 if client isn`t connected, with nothing left in the buffer
       if(!IsClientConnected())
+        {
+        buffer = new byte[0];
         return 0;
+        }
       
       if(FirstPortion == true)
         {
@@ -111,14 +114,18 @@ namespace MeltaNix.RenveRio {
 
       while(ByteCount < PortionSize)
         {
-        //check whether the client is connected
+        //check whether the client is connected; only the bytes read so far are handed on
         if(!IsClientConnected())
+          {
+          Array.Resize(ref buffer, ByteCount);
           return 0;
+          }
         
         GetBytes = Upload._WorkerRequest.ReadEntityBody(temp,PortionSize - ByteCount);
         //the request body ended before the declared content length
         if(GetBytes <= 0)
           {
+          Array.Resize(ref buffer, ByteCount);
           this.Upload._UploadComplete = true;
           if(this.Upload.Status != null)
             this.Upload.Status._State = UploadState.Cancelled;

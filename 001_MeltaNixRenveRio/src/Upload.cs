@@ -176,7 +176,7 @@ namespace MeltaNix.RenveRio
         {
             Status._CurrentFileName = _Parser.clientFilename;
             
-            Status._UploadedBytes = (int)_Reader.contentPosition;
+            Status._UploadedBytes = _Reader.contentPosition;
             Status._TotalBytes = (int)_Reader.contentLength;
             Status._UploadedFilesCount = UploadedFiles.Count;
         }
@@ -223,10 +223,10 @@ namespace MeltaNix.RenveRio
             string s;
 
             s = "{ ";
-            s += string.Format("\"UploadID\": \"{0}\", ", Status.UploadID);
+            s += string.Format("\"UploadID\": \"{0}\", ", HttpUtility.JavaScriptStringEncode(Status.UploadID));
             s += string.Format("\"State\": \"{0}\", ", Status.State.ToString());
-            s += string.Format("\"UserAgent\": \"{0}\", ", Status.UserAgent);
-            s += string.Format("\"CurrentFileName\": \"{0}\", ", Status.CurrentFileName);
+            s += string.Format("\"UserAgent\": \"{0}\", ", HttpUtility.JavaScriptStringEncode(Status.UserAgent));
+            s += string.Format("\"CurrentFileName\": \"{0}\", ", HttpUtility.JavaScriptStringEncode(Status.CurrentFileName));
             s += string.Format("\"PercentsDone\": {0}, ", Status.PercentsDone);
             s += string.Format("\"ElapsedTime\": {0}, ", Status.ElapsedTime);
             s += string.Format("\"RemainingTime\": {0}, ", Status.RemainingTime);
@@ -238,12 +238,12 @@ namespace MeltaNix.RenveRio
             s += string.Format("\"BytesPerSecond\": {0}, ", Status.BytesPerSecond);
 
             if (_Status._StartTime != DateTime.MinValue)
-                s += String.Format("\"StartTime\": new Date({0}), ", Math.Round((Status.StartTime - Time1970).TotalMilliseconds));
+                s += String.Format("\"StartTime\": new Date({0}), ", Math.Round((Status.StartTime.ToUniversalTime() - Time1970).TotalMilliseconds));
             else
                 s += "\"StartTime\": null, ";
 
             if (_Status._EndTime != DateTime.MinValue)
-                s += String.Format("\"EndTime\": new Date({0})", Math.Round((Status.EndTime - Time1970).TotalMilliseconds));
+                s += String.Format("\"EndTime\": new Date({0})", Math.Round((Status.EndTime.ToUniversalTime() - Time1970).TotalMilliseconds));
             else
                 s += "\"EndTime\": null";
 

@@ -113,11 +113,11 @@ namespace MeltaNix.RenveRio {
 			environment = (System.Collections.IDictionary)ConfigurationSettings.GetConfig("MeltaNix.RenveRio/Environment");
 
 			if(environment==null) {
-				// With no Environment section at all, the ErrorsProcessing section is never read
-				// either, so every redirect setting keeps its default.
+				// With no Environment section at all, every key keeps its default and the
+				// ErrorsProcessing section is still read.
 				_executionTimeout=_httpRuntimeExecutionTimeout;
 				_maxRequestLength=_httpRuntimeMaxRequestLength;
-				return;
+				environment=new System.Collections.Hashtable();
 			}
 
 			
@@ -158,7 +158,7 @@ namespace MeltaNix.RenveRio {
 			if(environment["SaveDirectlyTo"]!=null) {
 				try {
 					_saveDirectlyTo=(string)environment["SaveDirectlyTo"];
-					if(_saveDirectlyTo[_saveDirectlyTo.Length-1]!='\\') {
+					if(_saveDirectlyTo!="" && _saveDirectlyTo[_saveDirectlyTo.Length-1]!='\\') {
 						_saveDirectlyTo+='\\';
 					}
 				}
@@ -390,8 +390,10 @@ namespace MeltaNix.RenveRio {
 				}
 
 				// If neither property name exists, the null PropertyInfo throws here and the catch
-				// returns -1.
-				return long.Parse(httpExecutionTimeoutPropertyInfo.GetValue(httpRuntimeSection,null).ToString()); 
+				// returns -1. From 2.0 on the value is a TimeSpan, taken in seconds.
+				object timeout = httpExecutionTimeoutPropertyInfo.GetValue(httpRuntimeSection,null);
+				if(timeout is TimeSpan) return (long)((TimeSpan)timeout).TotalSeconds;
+				return long.Parse(timeout.ToString()); 
 			}catch {
 				return -1;
 			}
@@ -483,10 +485,9 @@ namespace MeltaNix.RenveRio {
 				return _saveDirectlyTo;
 			}
 			set {
-				// A null value throws NullReferenceException, and an empty string throws
-				// IndexOutOfRangeException; otherwise a trailing backslash is appended when
-				// missing.
-				if(value[value.Length-1]!='\\') {
+				// A null value throws NullReferenceException; an empty string (the default, no
+				// direct saving) is kept, otherwise a trailing backslash is appended when missing.
+				if(value!="" && value[value.Length-1]!='\\') {
 					value+="\\";
 				}
 				_saveDirectlyTo = value;

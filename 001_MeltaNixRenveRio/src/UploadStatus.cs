@@ -8,13 +8,9 @@ namespace MeltaNix.RenveRio{
 	public class UploadStatus {
 
 		#region Internal Fields
-		internal int _CurrentFileUploadedBytes=0;
+		internal long _CurrentFileUploadedBytes=0;
 		internal long _TotalBytes=0;
-		/// <summary>
-		/// This is an int while TotalBytes is a long, so byte counts past int.MaxValue overflow
-		/// here.
-		/// </summary>
-		internal int _UploadedBytes=0;
+		internal long _UploadedBytes=0;
 		internal UploadState _State;
 		internal string _CurrentFileName="";
 		internal DateTime _StartTime=DateTime.MinValue;
@@ -25,7 +21,7 @@ namespace MeltaNix.RenveRio{
 		internal string _UserHostName="";
 		internal string _UploadId="";
 		internal DateTime _TimePrevUploadedBytes; // to determine BytesPerSecond if polled
-		internal int _PrevUploadedBytes;
+		internal long _PrevUploadedBytes;
 		private DateTime newTime;
 		/// <summary>
 		/// This caches the last rate, so polls between byte changes return the same figure rather
@@ -103,7 +99,7 @@ namespace MeltaNix.RenveRio{
 		/// <summary>
 		/// Number of uploaded bytes of the underdone file (not a total).
 		/// </summary>
-		public int CurrentFileUploadedBytes {			
+		public long CurrentFileUploadedBytes {			
 			
 			get {
 				return _CurrentFileUploadedBytes;
@@ -123,7 +119,7 @@ namespace MeltaNix.RenveRio{
 		/// <summary>
 		/// The total number of the uploaded and the underdone files on the processing uploads at the moment;
 		/// </summary>
-		public int UploadedBytes {			
+		public long UploadedBytes {			
 			
 			get {
 				return _UploadedBytes;
@@ -219,9 +215,8 @@ namespace MeltaNix.RenveRio{
 			get {
 				int retval = -1;
 				if(BytesPerSecondAvg!=0 && _State != UploadState.Complete) { 
-					// The int cast applies to the byte difference before the division. For
-					// example, 1000 remaining bytes at 100 bytes per second gives 10.
-					retval = (int)(_TotalBytes - _UploadedBytes) / BytesPerSecondAvg;
+					// For example, 1000 remaining bytes at 100 bytes per second gives 10.
+					retval = (int)((_TotalBytes - _UploadedBytes) / BytesPerSecondAvg);
 				}
 				return retval;
 			}

@@ -80,10 +80,10 @@ namespace MeltaNix.RenveRio{
             if (!Path.IsPathRooted(path)){
                 // make it rooted
                 path = upload._App.Request.PhysicalApplicationPath + path;
-            } else if (path.StartsWith("\\")){
-                // A rooted path that starts with a backslash is still resolved under the
-                // application root. For example, "\images\a.png" becomes PhysicalApplicationPath +
-                // "images\a.png".
+            } else if (path.StartsWith("\\") && !path.StartsWith("\\\\")){
+                // A rooted path that starts with a single backslash (not a \\server\share path) is
+                // still resolved under the application root. For example, "\images\a.png" becomes
+                // PhysicalApplicationPath + "images\a.png".
                 path = path.Remove(0, 1);
                 path = upload._App.Request.PhysicalApplicationPath + path;
             }
@@ -257,7 +257,7 @@ namespace MeltaNix.RenveRio{
                 if (_inputStream == null){
                     // The same stream is returned on every call, so its read position carries over
                     // between callers. Dispose closes it.
-                    _inputStream = new FileStream(_Path, FileMode.Open);
+                    _inputStream = new FileStream(_Path, FileMode.Open, FileAccess.Read, FileShare.Read | FileShare.Delete);
                 }
                 return _inputStream;
             }

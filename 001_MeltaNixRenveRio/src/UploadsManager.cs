@@ -21,11 +21,13 @@ namespace MeltaNix.RenveRio {
 		public static string [] AllUploadIDs {
 
 			get {
-				// The keys are read and copied without locking SyncRoot, so a concurrent add or
-				// remove can make the count and the copy disagree.
-				string[] ids = new string[RenveRioModule.uploads.Keys.Count];
-				RenveRioModule.uploads.Keys.CopyTo(ids,0);
-				return ids;
+				// The keys are read and copied under SyncRoot, so a concurrent add or remove cannot
+				// make the count and the copy disagree.
+				lock(RenveRioModule.uploads.SyncRoot) {
+					string[] ids = new string[RenveRioModule.uploads.Keys.Count];
+					RenveRioModule.uploads.Keys.CopyTo(ids,0);
+					return ids;
+				}
 			}
 		}
 

@@ -102,7 +102,7 @@ namespace MeltaNix.RenveRio {
 			if(start < 0) return null; // no attr
 			start += s1.Length;
 			int end;
-			// This throws when the attribute name ends the header with nothing after the "=".
+			if(start == header.Length) return null; // nothing after the "="
 			if(header[start] == '"') {
 				start++;
 				end = header.IndexOf('"', start);

@@ -45,8 +45,8 @@ namespace MeltaNix.RenveRio.Tests
                     }
                 }
                 upl.SetModuleId(module.ModuleId);
-                long totalBytes = module.GetContentLength(wr) / 1024;
-                if (totalBytes > upl.Environment.MaxRequestLength)
+                long totalBytes = module.GetContentLength(wr);
+                if (totalBytes / 1024 > upl.Environment.MaxRequestLength)
                 {
                     upl.Status._State = UploadState.Rejected;
                     upl.Status._TotalBytes = totalBytes;

@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using Microsoft.VisualStudio.WebHost;
 using Xunit;
@@ -99,7 +100,8 @@ namespace MeltaNix.RenveRio.Tests
         public void RefusedExtensionsAreRejectedAndSaveDirectlyToKeepsTheNames()
         {
             string direct = Path.Combine(small.Value.Root, "direct") + "/";
-            Assert.StartsWith("comment=c;", Post("ext", TwoFiles(), "AllowedFileExtentions", "png,jp*", "SaveDirectlyTo", direct).Text);
+            Multipart m = TwoFiles().File("f3", "c.apng", "image/apng", Multipart.Data(50, 3));
+            Assert.StartsWith("comment=c;", Post("ext", m, "AllowedFileExtentions", "png,jp*", "SaveDirectlyTo", direct).Text);
             InSite(nameof(CheckExtensions), direct);
         }
 
@@ -107,8 +109,9 @@ namespace MeltaNix.RenveRio.Tests
         {
             Upload u = UploadsManager.GetUpload("ext");
             Assert.Equal(1, u.UploadedFiles.Count);
-            Assert.Equal(1, u.RejectedFiles.Count);
+            Assert.Equal(2, u.RejectedFiles.Count);
             Assert.Equal("a.txt", u.RejectedFiles["f1"].ClientFileName);
+            Assert.Equal("c.apng", u.RejectedFiles["f3"].ClientFileName);
             Assert.Equal(Multipart.Data(200, 2), File.ReadAllBytes(direct + "b.png"));
             Assert.Equal(new[] { direct + "b.png" }, Directory.GetFiles(direct));
             return "ok";
@@ -120,6 +123,8 @@ namespace MeltaNix.RenveRio.Tests
             Multipart big = new Multipart().File("f", "big.bin", "application/x-b", Multipart.Data(2000, 3));
             Response r = Post("long", big, "MaxRequestLength", "1", "RenveRioRequestLengthExceededRedirect", "~/TooLong.aspx");
             Assert.Equal(302, r.Status);
+            Assert.Equal("Maximum request length exceeded. The length of posted request is " + big.ToArray().Length + " bytes",
+                small.Value.Call(typeof(ModuleTests), nameof(Error), "long"));
             Assert.EndsWith("TooLong.aspx?renverioerrorpath=/Echo.aspx&UploadId=long", r.Headers["Location"]);
             Assert.Equal("Rejected", small.Value.Call(typeof(ModuleTests), nameof(State), "long"));
 
@@ -138,6 +143,8 @@ namespace MeltaNix.RenveRio.Tests
         }
 
         public static string State(string id) { return UploadsManager.GetUpload(id).Status.State.ToString(); }
+
+        public static string Error(string id) { return UploadsManager.GetUpload(id).LastError.Message; }
 
         [Fact]
         public void ProcessPagesAndIgnorePagesDecideWhichPagesAreTaken()
@@ -165,6 +172,9 @@ namespace MeltaNix.RenveRio.Tests
             Response r = invalid.Get("Echo.aspx");
             Assert.Equal(500, r.Status);
             Assert.Contains("Invalid value of the &quot;ChunkSize&quot; parameter", r.Text);
+            // without a key of its own, httpRuntime's executionTimeout (a TimeSpan, 110 s by default) in seconds
+            small.Value.Get("Echo.aspx");
+            Assert.Equal("110", ((string)small.Value.Call(typeof(ModuleTests), nameof(Common))).Split(' ')[5]);
         }
 
         public static string Common()
@@ -235,7 +245,6 @@ namespace MeltaNix.RenveRio.Tests
             UploadedFile f1 = u.UploadedFiles["f1"], f2 = u.UploadedFiles["f2"];
             string temp2 = f2.StoredFileName, target = Path.Combine(dir, "a.txt"), copy = Path.Combine(dir, "copy.txt");
             Assert.Equal(Multipart.Data(300, 1), new BinaryReader(f1.InputStream).ReadBytes(1000));
-            f1.InputStream.Close();
             File.WriteAllText(target, "old");
             Assert.Throws<RenveRioException>(() => f1.SaveAs(target));
             Assert.Equal("old", File.ReadAllText(target));
@@ -260,6 +269,12 @@ namespace MeltaNix.RenveRio.Tests
             Multipart m = TwoFiles();
             small.Value.Post("Echo.aspx?UploadId=cut", m, m.ToArray().Length + 500);
             InSite(nameof(CheckCancelled));
+            // cut in the middle of a chunk of the first file: its file holds only bytes that were sent
+            string[] before = Directory.GetFiles(small.Value.Temp);
+            small.Value.Post("Echo.aspx?UploadId=cut-in-file", m, m.ToArray().Length, 330);
+            string[] partial = Array.FindAll(Directory.GetFiles(small.Value.Temp), f => Array.IndexOf(before, f) < 0);
+            byte[] got = File.ReadAllBytes(Assert.Single(partial));
+            Assert.Equal(Multipart.Data(300, 1).Take(got.Length), got);
         }
 
         public static string CheckCancelled()

@@ -53,9 +53,12 @@ namespace MeltaNix.RenveRio.Tests
 
         public Response Get(string path) { return host.Process("GET", path, null, null); }
 
-        public Response Post(string path, Multipart body, int contentLength = -1)
+        /// <summary>Posts the body, or only its first <paramref name="sent"/> bytes.</summary>
+        public Response Post(string path, Multipart body, int contentLength = -1, int sent = -1)
         {
-            return host.Process("POST", path, body.ContentType, body.ToArray(), contentLength);
+            byte[] all = body.ToArray();
+            if (sent >= 0) Array.Resize(ref all, sent);
+            return host.Process("POST", path, body.ContentType, all, contentLength);
         }
 
         public Response PostForm(string path, string urlEncoded)
