@@ -64,7 +64,7 @@ namespace Microsoft.VisualStudio.WebHost
         private int _preloadedContentLength;
         private readonly byte[] body;
         private int bodyPos;
-        private readonly string verb, contentType;
+        private readonly string page, verb, contentType;
         private readonly MemoryStream output = new MemoryStream();
         private bool closed;
         internal readonly ManualResetEvent Done = new ManualResetEvent(false);
@@ -74,6 +74,7 @@ namespace Microsoft.VisualStudio.WebHost
         public Request(string page, string query, string verb, string contentType, byte[] body, int contentLength)
             : base(page, query, TextWriter.Null)
         {
+            this.page = page;
             this.verb = verb;
             this.contentType = contentType;
             this.body = body;
@@ -81,6 +82,12 @@ namespace Microsoft.VisualStudio.WebHost
         }
 
         public override string GetHttpVerbName() { return verb; }
+
+        // A page may be in a folder ("UploadedFiles/a.aspx"): the whole of it is the file, with no path info.
+        public override string GetUriPath() { return "/" + page; }
+        public override string GetFilePath() { return "/" + page; }
+        public override string GetPathInfo() { return ""; }
+        public override string GetFilePathTranslated() { return Path.Combine(GetAppPathTranslated(), page); }
 
         public override string GetKnownRequestHeader(int index)
         {

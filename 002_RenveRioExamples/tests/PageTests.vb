@@ -9,14 +9,19 @@ Public Class PageTests
         Return File.ReadAllBytes(Path.Combine(Behind.Root, "UploadedFiles", name))
     End Function
 
+    ' A file name with "&" and a content type with quotes, which the pages write HTML-encoded.
+    Private Const Quoted As String = "text/plain; charset=""utf-8"""
+
     Private Shared Function TwoFiles(m As Multipart, prefix As String) As Multipart
-        Return m.File("file1", prefix & "1.txt", "text/plain", Text1).File("file2", prefix & "2.bin", "application/x-b", Data2).Field("comment", prefix & " comment")
+        Return m.File("file1", prefix & "&1.txt", Quoted, Text1).File("file2", prefix & "2.bin", "application/x-b", Data2).Field("comment", prefix & " comment")
     End Function
 
     Private Shared Sub AssertListed(page As String, prefix As String)
-        Assert.Contains("Client file name: " & prefix & "1.txt", page)
+        Assert.Contains("Client file name: " & prefix & "&amp;1.txt", page)
         Assert.Contains("Client file name: " & prefix & "2.bin", page)
-        Assert.Equal(Text1, Saved(prefix & "1.txt"))
+        Assert.Contains("Content type: text/plain; charset=&quot;utf-8&quot;<br />", page)
+        Assert.DoesNotContain("&1.txt", page)
+        Assert.Equal(Text1, Saved(prefix & "&1.txt"))
         Assert.Equal(Data2, Saved(prefix & "2.bin"))
     End Sub
 
@@ -37,9 +42,9 @@ Public Class PageTests
 
     <Fact>
     Public Sub UploadMultipleFilesAnswersEachFile()
-        Dim r As Response = Behind.Post("UploadMultipleFiles.aspx", New Multipart().File("file", "each.txt", "text/plain", Text1))
-        Assert.Equal("The file each.txt has been saved.", r.Text)
-        Assert.Equal(Text1, Saved("each.txt"))
+        Dim r As Response = Behind.Post("UploadMultipleFiles.aspx", New Multipart().File("file", "each&.txt", "text/plain", Text1))
+        Assert.Equal("The file each&amp;.txt has been saved.", r.Text)
+        Assert.Equal(Text1, Saved("each&.txt"))
         r = Behind.Post("UploadMultipleFiles.aspx", New Multipart().File("file", "", "application/octet-stream", New Byte() {}))
         Assert.Equal("You have not selected any file.", r.Text)
     End Sub
@@ -68,11 +73,11 @@ Public Class PageTests
         Dim form As Response = Behind.Get("ChangeUploadEnvironment.aspx")
         Dim marker As String = "ChangeUploadEnvironment.aspx?UploadId="
         Dim id As String = form.Text.Substring(form.Text.IndexOf(marker) + marker.Length, 36)
-        Dim m As Multipart = Site.Postback(form).File("file1", "picture.png", "image/png", Data2) _
-            .File("file2", "notes.txt", "text/plain", Text1).Field("Button1", "Upload")
+        Dim m As Multipart = Site.Postback(form).File("file1", "picture.png", "image/png; name=""picture""", Data2) _
+            .File("file2", "notes.txt", Quoted, Text1).Field("Button1", "Upload")
         Dim page As String = Behind.Post(marker & id, m).Text
-        Assert.Contains("Client file name: picture.png", page)
-        Assert.Contains("File was rejected by application policy: <br />Client file name: notes.txt", page)
+        Assert.Contains("Client file name: picture.png<br />Content type: image/png; name=&quot;picture&quot;", page)
+        Assert.Contains("File was rejected by application policy: <br />Client file name: notes.txt<br />Content type: text/plain; charset=&quot;utf-8&quot;", page)
         Assert.Equal(Data2, Saved("picture.png"))
         Assert.False(File.Exists(Path.Combine(Behind.Root, "UploadedFiles", "notes.txt")))
 
@@ -100,6 +105,13 @@ Public Class PageTests
         Assert.StartsWith("File uploaded successfully: <br />", page)
         AssertListed(page, "noreload")
         Assert.EndsWith("Comment: noreload comment<br /><br />", page)
+
+        ' an uploaded page is served as it was sent, not run
+        Dim source As Byte() = Encoding.UTF8.GetBytes("<%= 6 * 7 %>")
+        m = Site.Postback(Behind.Get("UploadWithoutPageReload.aspx")).File("file1", "run.aspx", "text/plain", source)
+        Behind.Post("UploadWithoutPageReload.aspx?UploadId=noreload-page", m)
+        Assert.Equal(source, Saved("run.aspx"))
+        Assert.Equal(source, Behind.Get("UploadedFiles/run.aspx").Body)
     End Sub
 
     <Fact>
@@ -111,12 +123,12 @@ Public Class PageTests
             zip.Write(Text1, 0, Text1.Length)
         End Using
         Dim form As Response = Behind.Get("UploadAndExtractZipFile.aspx")
-        Dim m As Multipart = Site.Postback(form).File("file1", "archive.zip", "application/zip", zipped.ToArray()).Field("ckbUnZip", "on").Field("Button1", "Upload")
-        Assert.Contains("File <b>archive.zip</b> was uploaded and extracted successfully", Behind.Post("UploadAndExtractZipFile.aspx", m).Text)
+        Dim m As Multipart = Site.Postback(form).File("file1", "a&b.zip", "application/zip", zipped.ToArray()).Field("ckbUnZip", "on").Field("Button1", "Upload")
+        Assert.Contains("File <b>a&amp;b.zip</b> was uploaded and extracted successfully", Behind.Post("UploadAndExtractZipFile.aspx", m).Text)
         Assert.Equal(Text1, Saved("inner.txt"))
         Assert.False(File.Exists(Path.Combine(Behind.Root, "UploadedFiles", "archive.zip")))
-        m = Site.Postback(form).File("file1", "archive.zip", "application/zip", zipped.ToArray()).Field("Button1", "Upload")
-        Assert.Contains("Client file name: archive.zip", Behind.Post("UploadAndExtractZipFile.aspx", m).Text)
+        m = Site.Postback(form).File("file1", "archive.zip", "application/zip; name=""archive""", zipped.ToArray()).Field("Button1", "Upload")
+        Assert.Contains("Client file name: archive.zip<br />Content type: application/zip; name=&quot;archive&quot;", Behind.Post("UploadAndExtractZipFile.aspx", m).Text)
         Assert.Equal(zipped.ToArray(), Saved("archive.zip"))
     End Sub
 End Class

@@ -98,9 +98,9 @@ Partial Class ChangeUploadEnvironment : Inherits System.Web.UI.Page
                 file.SaveAs(path & file.QualifiedFileName, True)
 
                 lblResponse.Text += "File uploaded successfully: <br />"
-                lblResponse.Text += "File was saved as: " & file.StoredFileName & "<br />"
+                lblResponse.Text += "File was saved as: " & Server.HtmlEncode(file.StoredFileName) & "<br />"
                 lblResponse.Text += "Client file name: " & Server.HtmlEncode(file.ClientFileName) & "<br />"
-                lblResponse.Text += "Content type: " & file.ContentType & "<br />"
+                lblResponse.Text += "Content type: " & Server.HtmlEncode(file.ContentType) & "<br />"
                 lblResponse.Text += "File size: " & file.ContentLength & "<br /><br />"
             Next
 
@@ -109,7 +109,7 @@ Partial Class ChangeUploadEnvironment : Inherits System.Web.UI.Page
 
                 lblResponse.Text += "File was rejected by application policy: <br />"
                 lblResponse.Text += "Client file name: " & Server.HtmlEncode(rfile.ClientFileName) & "<br />"
-                lblResponse.Text += "Content type: " & rfile.ContentType & "<br /><br />"
+                lblResponse.Text += "Content type: " & Server.HtmlEncode(rfile.ContentType) & "<br /><br />"
             Next
 
             If upload.UploadedFiles.Count = 0 AndAlso upload.RejectedFiles.Count = 0 Then

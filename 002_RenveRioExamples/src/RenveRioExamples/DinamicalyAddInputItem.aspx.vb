@@ -39,9 +39,9 @@ Partial Class DinamicalyAddInputItem : Inherits System.Web.UI.Page
                     file.SaveAs(path & file.QualifiedFileName, True)
 
                     lblResponse.Text += "File uploaded successfully: <br />"
-                    lblResponse.Text += "File was saved as: " & file.StoredFileName & "<br />"
+                    lblResponse.Text += "File was saved as: " & Server.HtmlEncode(file.StoredFileName) & "<br />"
                     lblResponse.Text += "Client file name: " & Server.HtmlEncode(file.ClientFileName) & "<br />"
-                    lblResponse.Text += "Content type: " & file.ContentType & "<br />"
+                    lblResponse.Text += "Content type: " & Server.HtmlEncode(file.ContentType) & "<br />"
                     lblResponse.Text += "File size: " & file.ContentLength & "<br /><br />"
                 Next
 

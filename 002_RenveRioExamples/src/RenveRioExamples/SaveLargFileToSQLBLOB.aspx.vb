@@ -32,11 +32,11 @@ Public Class SaveLargFileToSQLBLOB
         Response.Clear()
 
         Response.ContentType = "application/octet-stream"
-        Response.AddHeader("Content-Disposition", "attachment; filename=""" & lnkButton.Text & """")
+        Response.AddHeader("Content-Disposition", "attachment; filename=""" & Server.HtmlDecode(lnkButton.Text) & """")
 
         Response.BufferOutput = False
         Server.ScriptTimeout = 3600
-        RetrieveFileFromSQLBlob(lnkButton.Text, Response.OutputStream)
+        RetrieveFileFromSQLBlob(Server.HtmlDecode(lnkButton.Text), Response.OutputStream)
 
         Response.Close()
     End Sub
@@ -65,7 +65,7 @@ Public Class SaveLargFileToSQLBLOB
 
                 If bSavedToSQL Then
                     lblResponse.Text += "File uploaded successfully and saved to a data base. Download "
-                    lnkButton.Text = uploadFile.QualifiedFileName
+                    lnkButton.Text = Server.HtmlEncode(uploadFile.QualifiedFileName)
 
                     ' Deletes temporary stored file 
                     File.Delete(uploadFile.StoredFileName)
@@ -75,10 +75,10 @@ Public Class SaveLargFileToSQLBLOB
                     uploadFile.SaveAs(uploadFolder + uploadFile.QualifiedFileName, True)
 
                     lblResponse.Text += "File uploaded successfully: <br />"
-                    lblResponse.Text += "File was saved as: " + uploadFile.StoredFileName + "<br />"
+                    lblResponse.Text += "File was saved as: " + Server.HtmlEncode(uploadFile.StoredFileName) + "<br />"
                     ' Note: Be sure HTML-encoding file name while displaying it
                     lblResponse.Text += "Client file name: " + Server.HtmlEncode(uploadFile.ClientFileName) + "<br />"
-                    lblResponse.Text += "Content type: " + uploadFile.ContentType + "<br />"
+                    lblResponse.Text += "Content type: " + Server.HtmlEncode(uploadFile.ContentType) + "<br />"
                     lblResponse.Text += "File size: " + CStr(uploadFile.ContentLength) + "<br /><br />"
                 End If
             Next
@@ -120,7 +120,7 @@ Public Class SaveLargFileToSQLBLOB
             SQLSELECTCommand.ExecuteNonQuery()
 
             ' Checks for data in stream
-            If param.Value Is Nothing Then
+            If param.Value Is Nothing OrElse IsDBNull(param.Value) Then
                 SQLConnection.Close()
                 Return bSuccess
             End If

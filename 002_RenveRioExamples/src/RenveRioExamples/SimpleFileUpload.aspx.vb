@@ -42,10 +42,10 @@ Public Class SimpleFileUpload
                 uploadFile.SaveAs(uploadFolder + uploadFile.QualifiedFileName, True)
 
                 lblResponse.Text += "File uploaded successfully: <br />"
-                lblResponse.Text += "File was saved as: " + uploadFile.StoredFileName + "<br />"
+                lblResponse.Text += "File was saved as: " + Server.HtmlEncode(uploadFile.StoredFileName) + "<br />"
                 ' Note: Be sure HTML-encoding file name while displaying it
                 lblResponse.Text += "Client file name: " + Server.HtmlEncode(uploadFile.ClientFileName) + "<br />"
-                lblResponse.Text += "Content type: " + uploadFile.ContentType + "<br />"
+                lblResponse.Text += "Content type: " + Server.HtmlEncode(uploadFile.ContentType) + "<br />"
                 lblResponse.Text += "File size: " + CStr(uploadFile.ContentLength) + "<br /><br />"
             Next
 

@@ -95,7 +95,7 @@ namespace RenveRioExamples
 						try
 						{
 							ExtractZip(uf.StoredFileName, Server.MapPath("") + "\\" + "UploadedFiles\\");
-							lblResponse.Text += "File <b>" + uf.QualifiedFileName + "</b> was uploaded and extracted successfully";
+							lblResponse.Text += "File <b>" + Server.HtmlEncode(uf.QualifiedFileName) + "</b> was uploaded and extracted successfully";
 						}
 						catch (Exception)
 						{
@@ -107,9 +107,9 @@ namespace RenveRioExamples
 						//Save the file to a specific location
 						uf.SaveAs(path + Path.GetFileName(uf.QualifiedFileName), true);
 						lblResponse.Text += "File uploaded successfully: <br />";
-						lblResponse.Text += "File was saved as: " + uf.StoredFileName + "<br />";
+						lblResponse.Text += "File was saved as: " + Server.HtmlEncode(uf.StoredFileName) + "<br />";
 						lblResponse.Text += "Client file name: " + Server.HtmlEncode(uf.ClientFileName) + "<br />";
-						lblResponse.Text += "Content type: " + uf.ContentType + "<br />";
+						lblResponse.Text += "Content type: " + Server.HtmlEncode(uf.ContentType) + "<br />";
 						lblResponse.Text += "File size: " + uf.ContentLength + "<br /><br />";
 					}
 				}
@@ -117,7 +117,7 @@ namespace RenveRioExamples
 			else
 			{
 				lblResponse.Text += "Upload is unsuccessful! <br />";
-				if (upload != null && upload.Status.State != UploadState.NotStarted)
+				if (upload != null && upload.Status.State != UploadState.NotStarted && upload.LastError != null)
 				{
 					lblResponse.Text += "UploadStatus: " + upload.Status + "<br />";
 					lblResponse.Text += "LastError: " + upload.LastError.Message;

@@ -48,7 +48,7 @@ Public Class UploadAndExtractZipFile
                     Try
 
                         uzip.ExtractZip(uploadFile.StoredFileName, uploadFolder, "")
-                        lblResponse.Text += "File <b>" + uploadFile.QualifiedFileName + "</b> was uploaded and extracted successfully"
+                        lblResponse.Text += "File <b>" + Server.HtmlEncode(uploadFile.QualifiedFileName) + "</b> was uploaded and extracted successfully"
                     Catch ex As Exception
                         lblResponse.Text += "File is extracted unsuccessfully!"
                     End Try
@@ -58,10 +58,10 @@ Public Class UploadAndExtractZipFile
                     uploadFile.SaveAs(uploadFolder + uploadFile.QualifiedFileName, True)
 
                     lblResponse.Text += "File uploaded successfully: <br />"
-                    lblResponse.Text += "File was saved as: " + uploadFile.StoredFileName + "<br />"
+                    lblResponse.Text += "File was saved as: " + Server.HtmlEncode(uploadFile.StoredFileName) + "<br />"
                     ' Note: Be sure HTML-encoding file name while displaying it
                     lblResponse.Text += "Client file name: " + Server.HtmlEncode(uploadFile.ClientFileName) + "<br />"
-                    lblResponse.Text += "Content type: " + uploadFile.ContentType + "<br />"
+                    lblResponse.Text += "Content type: " + Server.HtmlEncode(uploadFile.ContentType) + "<br />"
                     lblResponse.Text += "File size: " + CStr(uploadFile.ContentLength) + "<br /><br />"
                 End If
             Next

@@ -23,7 +23,7 @@ Public Class UploadMultipleFiles
                     ' with replacing file if file with the same name is already saved there
                     uploadFile.SaveAs(uploadFolder + uploadFile.QualifiedFileName, True)
 
-                    Response.Write(String.Format("The file {0} has been saved.", uploadFile.QualifiedFileName))
+                    Response.Write(String.Format("The file {0} has been saved.", Server.HtmlEncode(uploadFile.QualifiedFileName)))
                 End If
                 If u.UploadedFiles.Count = 0 Then
                     Response.Write("You have not selected any file.")
