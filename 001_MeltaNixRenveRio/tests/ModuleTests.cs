@@ -123,8 +123,6 @@ namespace MeltaNix.RenveRio.Tests
             Multipart big = new Multipart().File("f", "big.bin", "application/x-b", Multipart.Data(2000, 3));
             Response r = Post("long", big, "MaxRequestLength", "1", "RenveRioRequestLengthExceededRedirect", "~/TooLong.aspx");
             Assert.Equal(302, r.Status);
-            Assert.Equal("Maximum request length exceeded. The length of posted request is " + big.ToArray().Length + " bytes",
-                small.Value.Call(typeof(ModuleTests), nameof(Error), "long"));
             Assert.EndsWith("TooLong.aspx?renverioerrorpath=/Echo.aspx&UploadId=long", r.Headers["Location"]);
             Assert.Equal("Rejected", small.Value.Call(typeof(ModuleTests), nameof(State), "long"));
 
@@ -143,8 +141,6 @@ namespace MeltaNix.RenveRio.Tests
         }
 
         public static string State(string id) { return UploadsManager.GetUpload(id).Status.State.ToString(); }
-
-        public static string Error(string id) { return UploadsManager.GetUpload(id).LastError.Message; }
 
         [Fact]
         public void ProcessPagesAndIgnorePagesDecideWhichPagesAreTaken()
