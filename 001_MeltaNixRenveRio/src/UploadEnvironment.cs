@@ -157,10 +157,8 @@ namespace MeltaNix.RenveRio {
 
 			if(environment["SaveDirectlyTo"]!=null) {
 				try {
-					_saveDirectlyTo=(string)environment["SaveDirectlyTo"];
-					if(_saveDirectlyTo!="" && _saveDirectlyTo[_saveDirectlyTo.Length-1]!='\\') {
-						_saveDirectlyTo+='\\';
-					}
+					// the setter appends the trailing backslash and keeps "" (no direct saving)
+					SaveDirectlyTo=(string)environment["SaveDirectlyTo"];
 				}
 				catch (Exception) {
 					throw new RenveRioConfigException("Invalid value of the \"SaveDirectlyTo\" parameter");
