@@ -821,7 +821,7 @@ namespace MeltaNix.RenveRio {
       private void SetBoundary()
         {
         
-        string contentType = Upload._WorkerRequest.GetKnownRequestHeader(12);
+        string contentType = Upload._WorkerRequest.GetKnownRequestHeader(HttpWorkerRequest.HeaderContentType);
         
         boundary = System.Text.Encoding.ASCII.GetBytes("--" + 
 					Utils.GetHeaderAttribute(contentType,"boundary"));

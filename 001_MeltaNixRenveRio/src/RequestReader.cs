@@ -147,7 +147,7 @@ namespace MeltaNix.RenveRio {
     private long GetContentLength()
       {
       
-      string length = Upload._WorkerRequest.GetKnownRequestHeader(11);
+      string length = Upload._WorkerRequest.GetKnownRequestHeader(HttpWorkerRequest.HeaderContentLength);
       
       if(length != null)
         return Int64.Parse(length);
