@@ -49,7 +49,7 @@ namespace MeltaNix.RenveRio
 		/// </summary>
 		public string GetName(int index)
 		{
-			return (string) BaseGetKey(index);
+			return BaseGetKey(index);
 		}
 		/// <summary>
 		/// Gives all the names of fields that were uploaded.

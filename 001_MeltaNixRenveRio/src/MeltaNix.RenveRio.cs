@@ -85,7 +85,7 @@ public sealed class RenveRioModule : IHttpModule
                 }
                 upl.SetModuleId(ModuleId);
 
-                long totalBytes = ((long)GetContentLength(wr));
+                long totalBytes = GetContentLength(wr);
                 if(totalBytes / 1024 > upl.Environment.MaxRequestLength) 
                 {
                     upl.Status._State = UploadState.Rejected;

@@ -749,7 +749,7 @@ namespace MeltaNix.RenveRio {
                 Upload.Status._CurrentFileUploadedBytes = 0;
                 
                 //check the file size: RequestLength < MaxRequestLength
-                if((long)((double)Upload._Reader.contentLength/1024) > Upload.Environment.MaxRequestLength)
+                if(Upload._Reader.contentLength/1024 > Upload.Environment.MaxRequestLength)
                   {
                   //save all bytes in the temporary rejected file
                   bRejectedFile = true;
@@ -935,7 +935,7 @@ namespace MeltaNix.RenveRio {
       if(Upload.Status.BytesPerSecondAvg > Upload.Environment.BandwidthLimitation)
         {
         double time = DateTime.Now.Subtract(Upload.Status.StartTime).TotalSeconds;
-        double minTime = (double)Upload.Status.BytesPerSecondAvg * time / Upload.Environment.BandwidthLimitation;
+        double minTime = Upload.Status.BytesPerSecondAvg * time / Upload.Environment.BandwidthLimitation;
         if(minTime - time > 0)
           System.Threading.Thread.Sleep((int)((minTime - time)*1000));
         }

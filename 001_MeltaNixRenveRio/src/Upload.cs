@@ -177,7 +177,7 @@ namespace MeltaNix.RenveRio
             Status._CurrentFileName = _Parser.clientFilename;
             
             Status._UploadedBytes = _Reader.contentPosition;
-            Status._TotalBytes = (int)_Reader.contentLength;
+            Status._TotalBytes = _Reader.contentLength;
             Status._UploadedFilesCount = UploadedFiles.Count;
         }
 

@@ -130,7 +130,7 @@ namespace MeltaNix.RenveRio {
 				foreach(object o in RenveRioModule.uploads.Values) {
 					// The list is a snapshot, so uploads added later are not included, but each
 					// Upload object is shared with the live table.
-					retVal.Add((Upload)o);
+					retVal.Add(o);
 				}
 			}
 			return retVal;
@@ -159,7 +159,7 @@ namespace MeltaNix.RenveRio {
 			lock(RenveRioModule.uploads.SyncRoot) {
 				foreach(object o in RenveRioModule.uploads.Values)
 					if(((Upload)o).Status.State == state) 
-						retVal.Add((Upload)o);
+						retVal.Add(o);
 			}
 			return retVal;
 		}
