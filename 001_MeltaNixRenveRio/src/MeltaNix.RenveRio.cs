@@ -228,10 +228,7 @@ public sealed class RenveRioModule : IHttpModule
 
     internal static HttpWorkerRequest GetCurrentWorkerRequest(HttpApplication app)
     {
-        HttpContext context = HttpContext.Current;
-        IServiceProvider serviceProvider = (IServiceProvider) context;
-        HttpWorkerRequest wr =  (HttpWorkerRequest) serviceProvider.GetService(typeof(HttpWorkerRequest));
-        return wr; 
+        return (HttpWorkerRequest) ((IServiceProvider) HttpContext.Current).GetService(typeof(HttpWorkerRequest));
     }
         
 

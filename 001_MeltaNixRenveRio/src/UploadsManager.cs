@@ -93,15 +93,10 @@ namespace MeltaNix.RenveRio {
 		/// </code>		
 		public static Upload GetUpload() {
 			
-			string UploadId;
-			int contextHash = HttpContext.Current.GetHashCode();
-			string contextHashString = contextHash.ToString();
-			System.DateTime timestamp = HttpContext.Current.Timestamp;
-			long ticks = timestamp.Ticks;
 			// This key must match how the module builds its ID: the context hash code followed by
 			// the request timestamp ticks. For example, hash 12345 and ticks 633 give "12345633".
 			// It returns null outside a tracked request.
-			UploadId = contextHashString + ticks.ToString();
+			string UploadId = HttpContext.Current.GetHashCode().ToString() + HttpContext.Current.Timestamp.Ticks.ToString();
 
 			Upload upload;
 			lock(RenveRioModule.uploads.SyncRoot) {
