@@ -235,11 +235,11 @@ public sealed class RenveRioModule : IHttpModule
     internal bool IsUploadPage(UploadEnvironment env, HttpApplication app)
     {
         if(env.ProcessPages != null && env.ProcessPages == "" && env.IgnorePages != null && env.IgnorePages == "") return true;    
-        char[] c = new char[1]; c[0]=',';
-        string[] array=null; string[] array1=null;
+        char[] separator = new char[1]; separator[0]=',';
+        string[] processPages=null; string[] ignorePages=null;
         
-        if(env.ProcessPages != null)   array = env.ProcessPages.Split(c);
-        if(env.IgnorePages !=null && env.IgnorePages != "") array1 = env.IgnorePages.Split(c);
+        if(env.ProcessPages != null)   processPages = env.ProcessPages.Split(separator);
+        if(env.IgnorePages !=null && env.IgnorePages != "") ignorePages = env.IgnorePages.Split(separator);
         
         string s = Path.GetFileName(app.Request.Path);
         for(int i=0;i<app.Request.QueryString.Count; i++)
@@ -249,8 +249,8 @@ public sealed class RenveRioModule : IHttpModule
         }
 
         bool match = false;
-        if(array != null)
-            foreach(string st in array) 
+        if(processPages != null)
+            foreach(string st in processPages) 
             {
                 string pattern = st;
                 pattern = pattern.Replace("+", @"(.+?)");
@@ -265,8 +265,8 @@ public sealed class RenveRioModule : IHttpModule
 
         if(match)
         {
-            if(array1 != null)
-                foreach(string st in array1) 
+            if(ignorePages != null)
+                foreach(string st in ignorePages) 
                 {
                     string pattern = st;
                     pattern = pattern.Replace("+", @"(.+?)");

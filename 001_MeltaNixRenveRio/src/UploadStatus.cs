@@ -27,7 +27,7 @@ namespace MeltaNix.RenveRio{
 		/// This caches the last rate, so polls between byte changes return the same figure rather
 		/// than 0.
 		/// </summary>
-		private int temp; // last calculated BytesPerSecond value
+		private int lastBytesPerSecond;
 		#endregion
 
 		#region Constructors
@@ -171,11 +171,11 @@ namespace MeltaNix.RenveRio{
 						// Reading this property changes state: the bytes and time of this poll
 						// become the baseline for the next one, so two callers polling share and
 						// disturb each other's interval.
-						temp = (int)( (_UploadedBytes-_PrevUploadedBytes) / newTime.Subtract(_TimePrevUploadedBytes).TotalSeconds );
+						lastBytesPerSecond = (int)( (_UploadedBytes-_PrevUploadedBytes) / newTime.Subtract(_TimePrevUploadedBytes).TotalSeconds );
 						_PrevUploadedBytes = _UploadedBytes;
 						_TimePrevUploadedBytes = newTime;
 					}
-					return temp;
+					return lastBytesPerSecond;
 				}else{
 					return 0; // not initialized yet
 				}

@@ -167,13 +167,13 @@ namespace MeltaNix.RenveRio {
 		internal static string GetUploadedFileName(string path) {
 			if(path!=null) {
 				int length = path.Length;
-				int num = length;
+				int pos = length;
 				// This scans from the end for the nearest separator, including a drive colon. For
 				// example, "C:\x\f.txt" gives "f.txt".
-				while(--num >= 0) {
-					char ch=path[num];
+				while(--pos >= 0) {
+					char ch=path[pos];
 					if(ch=='\\' || ch==Path.DirectorySeparatorChar || ch==Path.AltDirectorySeparatorChar ||ch==Path.VolumeSeparatorChar)
-						return path.Substring(num+1, length-num-1);
+						return path.Substring(pos+1, length-pos-1);
 				}
 			}
 			return path;
